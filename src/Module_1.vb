@@ -491,7 +491,7 @@ Public Module CommonPAcc
 
         ' The whole five-character separator is one delimiter. For example, "ClassA#@§@#Name1"
         ' splits into "ClassA" and "Name1".
-        Dim arr = passedPoint.Split(test, StringSplitOptions.None)
+        Dim arr = passedPoint.Split(New String() {test}, StringSplitOptions.None)
 
         ' If the separator is absent, the whole string comes back as the class.
         GetProfileClass = arr(0)
@@ -501,7 +501,7 @@ Public Module CommonPAcc
 
         Dim test = "#@§@#"
 
-        Dim arr = passedPoint.Split(test, StringSplitOptions.None)
+        Dim arr = passedPoint.Split(New String() {test}, StringSplitOptions.None)
 
         ' If the separator is absent, the array has one element and this index throws. Any parts
         ' after the second one are ignored.
