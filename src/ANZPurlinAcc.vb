@@ -414,7 +414,7 @@ Public Class ANZPurlinAcc
 
                                         ' The bolt axis runs against _connectingBeamVec through
                                         ' the purlin and cleat, oriented by the beam Z axis.
-                                        Creation.CreateBoltAt(_createdObjs, SeconaryBeamInsertPoint, _connectingBeamVec.Negate(), (Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PcenterToCenterDistance, HoleDistFromCent, _vBolt, iBoltCounter)
+                                        Creation.CreateBoltAt(_createdObjs, SeconaryBeamInsertPoint, _connectingBeamVec.Negate(), (Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PcenterToCenterDistance, PurlinHoleDistFromCent, _vBolt, iBoltCounter)
 
 
                                         Dim BoltLinestoCreate As New System.Collections.Generic.List(Of Autodesk.AdvanceSteel.CADAccess.FilerObject)
