@@ -766,7 +766,7 @@ Public Class ANZPurlinAcc
     Private Function IsBlockFound(ByVal BlockName As String, ByRef m_oidBlockName As Autodesk.AutoCAD.DatabaseServices.ObjectId) As Boolean
         Dim bFound As Boolean = False
 
-        Dim strSymbolFile As String = CStr(ASSettingsHandler.Instance.GetValue("HKEY_LOCAL_MACHINE\\Environment", "DataPath", "") & "\Shared\Support\Symbols\") + BlockName
+        Dim strSymbolFile As String = CStr(ASSettingsHandler.Instance.GetValue("HKEY_LOCAL_MACHINE\\Environment", "DataPath", "") & "/Shared/Support/Symbols/") + BlockName
 
         bFound = System.IO.File.Exists(strSymbolFile)
 
