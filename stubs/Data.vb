@@ -20,7 +20,7 @@ Namespace Autodesk.AdvanceSteel.ASSettings
         Private ReadOnly m_values As New Dictionary(Of String, String)
 
         Private Sub New()
-            Dim file As String = Path.Combine(Path.GetDirectoryName(GetType(AstorSettings).Assembly.Location), "AstorSettings.txt")
+            Dim file As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(AstorSettings).Assembly.CodeBase).LocalPath), "AstorSettings.txt")
             For Each line As String In IO.File.ReadAllLines(file)
                 Dim parts() As String = line.Split("="c)
                 If parts.Length = 2 Then m_values(parts(0).Trim()) = parts(1).Trim()
