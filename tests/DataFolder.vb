@@ -6,6 +6,11 @@ Imports System.IO
 Module DataFolder
 
     ''' <summary>
+    ''' The DataPath folder that ships with the plug-in.
+    ''' </summary>
+    Public ReadOnly ShippedData As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "data"))
+
+    ''' <summary>
     ''' A table whose columns take the types of the first row's values.
     ''' </summary>
     Function NewTable(name As String, columns() As String, ParamArray rows()() As Object) As DataTable
@@ -20,16 +25,16 @@ Module DataFolder
     End Function
 
     ''' <summary>
-    ''' Points DataPath at a new folder that holds these rule tables and returns the folder.
+    ''' Points DataPath at a new folder that holds these rule tables and the shipped strings.
     ''' </summary>
-    Function UseTables(ParamArray tables() As DataTable) As String
+    Sub UseTables(ParamArray tables() As DataTable)
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Path.Combine(folder, "AstorRules"))
+        File.Copy(Path.Combine(ShippedData, "Strings.xml"), Path.Combine(folder, "Strings.xml"))
         For Each table In tables
             table.WriteXml(Path.Combine(folder, "AstorRules", table.TableName & ".xml"), XmlWriteMode.WriteSchema)
         Next
         Environment.SetEnvironmentVariable("DataPath", folder)
-        Return folder
-    End Function
+    End Sub
 
 End Module
