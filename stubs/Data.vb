@@ -58,12 +58,16 @@ Namespace Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
     Public Class AstorRules
         Public Shared ReadOnly Instance As New AstorRules
 
+        Private Shared Function TableFile(name As String) As String
+            Return DataFile(Path.Combine("AstorRules", name & ".xml"))
+        End Function
+
         Public Function TableExist(name As String) As Boolean
-            Return File.Exists(DataFile(Path.Combine("AstorRules", name & ".xml")))
+            Return File.Exists(TableFile(name))
         End Function
 
         Public Function ReadTable(name As String) As DataTable
-            Return ReadTableFile(DataFile(Path.Combine("AstorRules", name & ".xml")))
+            Return ReadTableFile(TableFile(name))
         End Function
     End Class
 
@@ -72,8 +76,9 @@ Namespace Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
         Public Shared ReadOnly Instance As New AstCrtlDb
 
         Public Function readUPS_PRP(id As Integer) As String
-            If Not File.Exists(DataFile("Strings.xml")) Then Return ""
-            Dim rows() As DataRow = ReadTableFile(DataFile("Strings.xml")).Select("Id = " & id)
+            Dim file As String = DataFile("Strings.xml")
+            If Not IO.File.Exists(file) Then Return ""
+            Dim rows() As DataRow = ReadTableFile(file).Select("Id = " & id)
             Return If(rows.Length > 0, CStr(rows(0)("Text")), "")
         End Function
 
