@@ -47,7 +47,8 @@ Public Class RuleTests
         Dim filer As New Filer()
         m_rule.Save(filer)
         For Each setting In settings
-            filer.Items(setting.Split("="c)(0)) = setting.Split("="c)(1)
+            Dim keyValue() As String = setting.Split("="c)
+            filer.Items(keyValue(0)) = keyValue(1)
         Next
         m_rule.Load(filer)
         m_rule.CreateObjects()
