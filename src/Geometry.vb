@@ -39,9 +39,9 @@ Module Geometry
 
 		newPoint.Set(OriginPoint.x, OriginPoint.y, OriginPoint.z)
 
-		Dim FudgeVec As Vector3d = Direction
+		Dim FudgeVec As Vector3d = New Vector3d(Direction)
 
-		'Set the described vector to a unit vector.
+		'Set a copy of the described vector to a unit vector, leaving the caller's vector as it is.
 		FudgeVec.Normalize()
 
 		' Direction is made unit length so only Distance sets how far to move: from (1,1,1) with
@@ -97,7 +97,7 @@ Module Geometry
 
 			Dim StartingEndpoint As Point3d = Nothing
 
-			'This should create a vector going towards the optional point.
+			'This creates a vector from the end nearest the optional point to the other end.
 
 			Dim EndPntDist As Double = CurrentBeam.GetPointAtEnd.DistanceTo(RelationalEndPoint)
 			Dim StartPntDist As Double = CurrentBeam.GetPointAtStart.DistanceTo(RelationalEndPoint)
@@ -112,7 +112,7 @@ Module Geometry
 
 			End If
 
-			ReturnVector = StartingEndpoint.Subtract(RelationalEndPoint)
+			ReturnVector = StartingEndpoint.Subtract(If(EndPntDist < StartPntDist, CurrentBeam.GetPointAtEnd, CurrentBeam.GetPointAtStart))
 
 		Else
 
@@ -440,11 +440,11 @@ Module Geometry
 
 			'Draw a plane down each flange for insertion
 			ThreePlaneList.Add(New Plane(GetPointInDirection(NodeStartPoint, BeamYVector, BeamGaugeOffset), BeamYVector))
-			ThreePlaneList.Add(New Plane(GetPointInDirection(NodeStartPoint, BeamYVector.Negate, BeamGaugeOffset), BeamYVector.Negate))
+			ThreePlaneList.Add(New Plane(GetPointInDirection(NodeStartPoint, GetVectorInverse(BeamYVector), BeamGaugeOffset), GetVectorInverse(BeamYVector)))
 
 			'Draw plane on both sides of the web for insertion
 			ThreePlaneList.Add(New Plane(GetPointInDirection(MyWebAndFlangeRay.GetFirst, BeamYVector, OffsetFromWeb), BeamYVector))
-			ThreePlaneList.Add(New Plane(GetPointInDirection(MyWebAndFlangeRay.GetLast, BeamYVector.Negate, OffsetFromWeb), BeamYVector.Negate))
+			ThreePlaneList.Add(New Plane(GetPointInDirection(MyWebAndFlangeRay.GetLast, GetVectorInverse(BeamYVector), OffsetFromWeb), GetVectorInverse(BeamYVector)))
 
 			'Draw the layout plane at the top of the beam
 			Dim MyTopFlangeRay As New IntersectionRay(PassedObject, Autodesk.AdvanceSteel.Modeler.BodyContext.eBodyContext.kNormal)
