@@ -382,6 +382,7 @@ Module ASFinaliseObjects
             }
 
             arrCOI.Add(NewCreatedObject)
+            RoleIndex += 1
             FinalizeObjectAsCreatedObjectInformaiton = True
 
         End If
