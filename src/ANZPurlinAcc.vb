@@ -477,10 +477,10 @@ Public Class ANZPurlinAcc
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, vbInformation, "Error in CreateObjects")
         End Try
 
-        ' This runs after a swallowed exception too, so partial results are registered.
+        ' This runs after a reported exception too, so partial results are registered.
         _Joint.SetCreatedObjects(_createdObjs, True)
 
     End Sub
