@@ -258,10 +258,10 @@ Public Class ANZPurlinAcc
                     Dim HitId As Integer = 0
                     Dim PointSet As List(Of Autodesk.AdvanceSteel.Geometry.Point3d) = Nothing
 
-                    Dim mainMidPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetMatrixOrigin(_supportingPurlin.PhysCSMid)
-                    Dim purlinMidPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetMatrixOrigin(_connectingBeam.PhysCSMid)
+                    Dim purlinMidPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetMatrixOrigin(_supportingPurlin.PhysCSMid)
+                    Dim mainMidPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetMatrixOrigin(_connectingBeam.PhysCSMid)
 
-                    If (_purlinIntersectionRay.IntersectWith(mainMidPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_YVector), HitId)) Then
+                    If (_purlinIntersectionRay.IntersectWith(purlinMidPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_YVector), HitId)) Then
                         PointSet = _purlinIntersectionRay.GetHitPointArray().ToList()
 
                         ' Exactly two hit points are required; any other count creates nothing.
@@ -326,10 +326,10 @@ Public Class ANZPurlinAcc
 
                             ' Part and bolt positions are flattened onto the connecting beam mid
                             ' plane so they sit on its centre line.
-                            Dim _insertPointPln As New Plane(purlinMidPoint, Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
+                            Dim _insertPointPln As New Plane(mainMidPoint, Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
 
                             'For angle
-                            Dim _TipInsertPln As New Plane(mainMidPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
+                            Dim _TipInsertPln As New Plane(purlinMidPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
                             Dim DirectionUsed As Autodesk.AdvanceSteel.Geometry.Vector3d = Nothing
 
                             ' Flip values other than 0 or 1 leave FlangeConIntersect False, so
