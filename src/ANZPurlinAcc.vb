@@ -261,7 +261,7 @@ Public Class ANZPurlinAcc
                     Dim purlinMidPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetMatrixOrigin(_supportingPurlin.PhysCSMid)
                     Dim mainMidPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetMatrixOrigin(_connectingBeam.PhysCSMid)
 
-                    If (_purlinIntersectionRay.IntersectWith(purlinMidPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_YVector), HitId)) Then
+                    If (_purlinIntersectionRay.IntersectWith(purlinMidPoint, Geometry.GetMatrixComponent(_supportingPurlin.CS, Geometry.norvalin_eMatrixVectors.norvalin_YVector), HitId)) Then
                         PointSet = _purlinIntersectionRay.GetHitPointArray().ToList()
 
                         ' Exactly two hit points are required; any other count creates nothing.
@@ -274,7 +274,7 @@ Public Class ANZPurlinAcc
                             ' Endenum records which purlin end is nearest the connecting beam
                             ' midpoint; the shortening is applied to that end.
                             PurlinAttachPoint = Geometry.GetCloesetEndPoint(_supportingPurlin, Geometry.GetMidPointBetween(_connectingBeam.GetPointAtEnd(), _connectingBeam.GetPointAtStart()), Endenum)
-                            Dim _Pln As New Plane(PurlinAttachPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_XVector))
+                            Dim _Pln As New Plane(PurlinAttachPoint, Geometry.GetMatrixComponent(_supportingPurlin.CS, Geometry.norvalin_eMatrixVectors.norvalin_XVector))
                             ' The vector runs from the plane at the chosen purlin end to the first
                             ' hit point, so it lies along the purlin axis and points from that end
                             ' toward the purlin middle. For a 6000 long purlin hit at its middle,
@@ -326,10 +326,10 @@ Public Class ANZPurlinAcc
 
                             ' Part and bolt positions are flattened onto the connecting beam mid
                             ' plane so they sit on its centre line.
-                            Dim _insertPointPln As New Plane(mainMidPoint, Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
+                            Dim _insertPointPln As New Plane(mainMidPoint, Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
 
                             'For angle
-                            Dim _TipInsertPln As New Plane(purlinMidPoint, Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
+                            Dim _TipInsertPln As New Plane(purlinMidPoint, Geometry.GetMatrixComponent(_supportingPurlin.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector))
                             Dim DirectionUsed As Autodesk.AdvanceSteel.Geometry.Vector3d = Nothing
 
                             ' Flip values other than 0 or 1 leave FlangeConIntersect False, so
@@ -340,14 +340,14 @@ Public Class ANZPurlinAcc
                                     FlangeConIntersect = _connectingBeamIntersectionRay.IntersectWith(PointSet(0), _connectingBeamVec, HitIDFlangeCon)
                                     ' The return value is ignored; the hit points are read later.
                                     _connectingBeamIntersectionRayW.IntersectWith(PointSet(0), _connectingBeamVec, HitIDFlangeCon)
-                                    DirectionUsed = Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_YVector)
+                                    DirectionUsed = Geometry.GetMatrixComponent(_supportingPurlin.CS, Geometry.norvalin_eMatrixVectors.norvalin_YVector)
 
 
                                 Case 1
                                     FlangeConIntersect = _connectingBeamIntersectionRay.IntersectWith(PointSet(1), _connectingBeamVec, HitIDFlangeCon)
                                     _connectingBeamIntersectionRayW.IntersectWith(PointSet(1), _connectingBeamVec, HitIDFlangeCon)
 
-                                    DirectionUsed = Geometry.GetVectorInverse(Geometry.GetMatrixComponent((_supportingPurlin.CS), Geometry.norvalin_eMatrixVectors.norvalin_YVector), False)
+                                    DirectionUsed = Geometry.GetVectorInverse(Geometry.GetMatrixComponent(_supportingPurlin.CS, Geometry.norvalin_eMatrixVectors.norvalin_YVector), False)
                             End Select
 
                             If FlangeConIntersect Then
@@ -414,7 +414,7 @@ Public Class ANZPurlinAcc
 
                                         ' The bolt axis runs against _connectingBeamVec through
                                         ' the purlin and cleat, oriented by the beam Z axis.
-                                        Creation.CreateBoltAt(_createdObjs, SeconaryBeamInsertPoint, _connectingBeamVec.Negate(), (Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PcenterToCenterDistance, PurlinHoleDistFromCent, _vBolt, iBoltCounter)
+                                        Creation.CreateBoltAt(_createdObjs, SeconaryBeamInsertPoint, _connectingBeamVec.Negate(), Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PcenterToCenterDistance, PurlinHoleDistFromCent, _vBolt, iBoltCounter)
 
 
                                         Dim BoltLinestoCreate As New System.Collections.Generic.List(Of Autodesk.AdvanceSteel.CADAccess.FilerObject)
@@ -450,7 +450,7 @@ Public Class ANZPurlinAcc
                                                     BoltLinestoCreate.Add(NCPAcc)
 
                                                     ' Create Bolts
-                                                    Creation.CreateBoltAt(_createdObjs, NCPInsertPos, DirectionUsed, If(m_iFlipConnector > 0, Geometry.GetVectorInverse(Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector), False), Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PNCenterToCenterDistance, HoleDistFromCent, BoltLinestoCreate, iBoltCounter)
+                                                    Creation.CreateBoltAt(_createdObjs, NCPInsertPos, DirectionUsed, If(m_iFlipConnector > 0, Geometry.GetVectorInverse(Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector), False), Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PNCenterToCenterDistance, HoleDistFromCent, BoltLinestoCreate, iBoltCounter)
 
                                                 Else
 
@@ -458,7 +458,7 @@ Public Class ANZPurlinAcc
                                                     ' through the cleat only.
                                                     BoltLinestoCreate.Add(PSToCreate)
 
-                                                    Creation.CreateBoltAt(_createdObjs, NCPInsertPos, DirectionUsed, If(m_iFlipConnector > 0, Geometry.GetVectorInverse(Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector), False), Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PNCenterToCenterDistance, HoleDistFromCent, BoltLinestoCreate, iBoltCounter)
+                                                    Creation.CreateBoltAt(_createdObjs, NCPInsertPos, DirectionUsed, If(m_iFlipConnector > 0, Geometry.GetVectorInverse(Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector), False), Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PNCenterToCenterDistance, HoleDistFromCent, BoltLinestoCreate, iBoltCounter)
                                                 End If
                                             End If
                                         Else
@@ -466,7 +466,7 @@ Public Class ANZPurlinAcc
                                             BoltLinestoCreate.Add(PSToCreate)
                                             ' Flipping reverses the beam Z used to orient the bolt
                                             ' group.
-                                            Creation.CreateBoltAt(_createdObjs, Geometry.GetPointInDirection(BoltPos, DirectionUsed, -PLTLength), DirectionUsed, If(m_iFlipConnector > 0, Geometry.GetVectorInverse(Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector), False), Geometry.GetMatrixComponent((_connectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PNCenterToCenterDistance, HoleDistFromCent, BoltLinestoCreate, iBoltCounter)
+                                            Creation.CreateBoltAt(_createdObjs, Geometry.GetPointInDirection(BoltPos, DirectionUsed, -PLTLength), DirectionUsed, If(m_iFlipConnector > 0, Geometry.GetVectorInverse(Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector), False), Geometry.GetMatrixComponent(_connectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_ZVector)), Me.m_sBoltType, Me.m_sBoltSet, Me.m_sBoltGrade, Me.m_dBoltDiam, Me.m_dBoltHoleTol, PNCenterToCenterDistance, HoleDistFromCent, BoltLinestoCreate, iBoltCounter)
                                         End If
                                     End If
                                 End If
@@ -673,7 +673,7 @@ Public Class ANZPurlinAcc
         Dim Endenum As Autodesk.AdvanceSteel.Modelling.Beam.eEnd
         Dim PurlinAttachPoint As Autodesk.AdvanceSteel.Geometry.Point3d = Geometry.GetCloesetEndPoint(SupportingPurlin, Geometry.GetMidPointBetween(ConnectingBeam.GetPointAtEnd(), ConnectingBeam.GetPointAtStart()), Endenum)
         Dim PurlinAxis As Autodesk.AdvanceSteel.Geometry.Vector3d = Geometry.AsVector(SupportingPurlin, PurlinAttachPoint).Normalize()
-        If Geometry.GetMatrixComponent((ConnectingBeam.CS), Geometry.norvalin_eMatrixVectors.norvalin_YVector).IsCodirectionalTo(PurlinAxis) Then
+        If Geometry.GetMatrixComponent(ConnectingBeam.CS, Geometry.norvalin_eMatrixVectors.norvalin_YVector).IsCodirectionalTo(PurlinAxis) Then
             SubType = 0
         Else
             SubType = 1
