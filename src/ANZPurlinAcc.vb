@@ -512,8 +512,8 @@ Public Class ANZPurlinAcc
         Dim IsDefaultValueAvail As Boolean = False
 
         Try
-            If AstorRules.Instance.TableExist("RULE_ANZPurlinACC") Then
-                Dim m_dtPurlinAccStore As DataTable = AstorRules.Instance.ReadTable("RULE_ANZPurlinACC")
+            If AstorRules.Instance.TableExist(c_IRULETABLENAME) Then
+                Dim m_dtPurlinAccStore As DataTable = AstorRules.Instance.ReadTable(c_IRULETABLENAME)
                 Dim drSelected As DataRow = Nothing
 
                 Dim dtCriteria As New DataTable("Criteria")
@@ -766,7 +766,7 @@ Public Class ANZPurlinAcc
     Private Function IsBlockFound(ByVal BlockName As String, ByRef m_oidBlockName As Autodesk.AutoCAD.DatabaseServices.ObjectId) As Boolean
         Dim bFound As Boolean = False
 
-        Dim strSymbolFile As String = CStr(ASSettingsHandler.Instance.GetValue("HKEY_LOCAL_MACHINE\\Environment", "DataPath", "") & "/Shared/Support/Symbols/") + BlockName
+        Dim strSymbolFile As String = CStr(ASSettingsHandler.Instance.GetValue(c_MachineEnvironment, "DataPath", "") & "/Shared/Support/Symbols/") + BlockName
 
         bFound = System.IO.File.Exists(strSymbolFile)
 

@@ -482,7 +482,7 @@ Public Module CommonPAcc
     ''' Per-rule table names are this prefix followed by a suffix, for example "RULE_ANZPurlinACC_"
     ''' plus the table's own name.
     ''' </summary>
-    Public Const c_TABLEPREFIX As String = "RULE_ANZPurlinACC" & "_"
+    Public Const c_TABLEPREFIX As String = c_IRULETABLENAME & "_"
     Public Const c_MachineEnvironment As String = "HKEY_LOCAL_MACHINE\\Environment"
 
 #Region "nested Starters"
@@ -570,7 +570,7 @@ Public Module CommonPAcc
 
         Dim rtnVal As Double = 0
 
-        Dim myDataRow() As DataRow = GetTableDataFilteredByColumn("RULE_ANZBridging" & "_HoleDef", "SectionName", PassedPlate.ProfSectionName)
+        Dim myDataRow() As DataRow = GetTableDataFilteredByColumn("RULE_ANZBridging_HoleDef", "SectionName", PassedPlate.ProfSectionName)
         If IsNothing(myDataRow) = False AndAlso myDataRow.Length > 0 Then
             ' 0 selects YSpace and 1 selects YSpaceAlt. Any other value leaves the result at 0
             ' even when a row is found.
