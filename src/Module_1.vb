@@ -21,15 +21,15 @@ Module DebugUtilities
             BTId = CType(BTId.GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockTable).Item(Autodesk.AutoCAD.DatabaseServices.BlockTableRecord.ModelSpace)
             Dim oBTR As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = CType(BTId.GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.BlockTableRecord)
 
-            Dim circle As Autodesk.AutoCAD.DatabaseServices.Line = Nothing
+            Dim line As Autodesk.AutoCAD.DatabaseServices.Line = Nothing
 
             Try
-                circle = New Autodesk.AutoCAD.DatabaseServices.Line(pt1, pt2)
-                oBTR.AppendEntity(circle)
+                line = New Autodesk.AutoCAD.DatabaseServices.Line(pt1, pt2)
+                oBTR.AppendEntity(line)
                 ' AddNewlyCreatedDBObject must follow AppendEntity so that the transaction owns
                 ' the new line. Returning after Commit still disposes the transaction at End
                 ' Using.
-                Trans.AddNewlyCreatedDBObject(circle, True)
+                Trans.AddNewlyCreatedDBObject(line, True)
                 Trans.Commit()
                 Return True
             Catch ex As Exception
@@ -486,23 +486,23 @@ Public Module CommonPAcc
     Public Const c_MachineEnvironment As String = "HKEY_LOCAL_MACHINE\\Environment"
 
 #Region "nested Starters"
-    Public Function GetProfileClass(passedPoint As String) As String
+    Public Function GetProfileClass(passedProfile As String) As String
 
-        Dim test = "#@§@#"
+        Dim Separator = "#@§@#"
 
         ' The whole five-character separator is one delimiter. For example, "ClassA#@§@#Name1"
         ' splits into "ClassA" and "Name1".
-        Dim arr = passedPoint.Split(New String() {test}, StringSplitOptions.None)
+        Dim arr = passedProfile.Split(New String() {Separator}, StringSplitOptions.None)
 
         ' If the separator is absent, the whole string comes back as the class.
         GetProfileClass = arr(0)
 
     End Function
-    Public Function GetProfileName(passedPoint As String) As String
+    Public Function GetProfileName(passedProfile As String) As String
 
-        Dim test = "#@§@#"
+        Dim Separator = "#@§@#"
 
-        Dim arr = passedPoint.Split(New String() {test}, StringSplitOptions.None)
+        Dim arr = passedProfile.Split(New String() {Separator}, StringSplitOptions.None)
 
         ' If the separator is absent, the array has one element and this index throws. Any parts
         ' after the second one are ignored.
@@ -566,11 +566,11 @@ Public Module CommonPAcc
     ''' Looks up the hole spacing for the beam's section in the bridging HoleDef rule table, using
     ''' the first row whose SectionName matches.
     ''' </summary>
-    Public Function GetHoleCentresFromHoleDef(PassedPlate As Autodesk.AdvanceSteel.Modelling.StraightBeam, UseAlternaive As Integer, ByRef SlotValue As Double) As Double
+    Public Function GetHoleCentresFromHoleDef(PassedBeam As Autodesk.AdvanceSteel.Modelling.StraightBeam, UseAlternaive As Integer, ByRef SlotValue As Double) As Double
 
         Dim rtnVal As Double = 0
 
-        Dim myDataRow() As DataRow = GetTableDataFilteredByColumn("RULE_ANZBridging_HoleDef", "SectionName", PassedPlate.ProfSectionName)
+        Dim myDataRow() As DataRow = GetTableDataFilteredByColumn("RULE_ANZBridging_HoleDef", "SectionName", PassedBeam.ProfSectionName)
         If IsNothing(myDataRow) = False AndAlso myDataRow.Length > 0 Then
             ' 0 selects YSpace and 1 selects YSpaceAlt. Any other value leaves the result at 0
             ' even when a row is found.
